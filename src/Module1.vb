@@ -134,7 +134,7 @@ Module Module1
                     Case CmdArg.ToLower.Contains("/to:") : Recipient = CmdArg.Trim.Substring(4)
                     Case CmdArg.ToLower.Contains("/cc:") : CC = CmdArg.Trim.Substring(4)
                     Case CmdArg.ToLower.Contains("/bcc:") : BCC = CmdArg.Trim.Substring(5)
-                    Case CmdArg.ToLower.Contains("/attach:") : Attach = CmdArg.ToLower.Trim.Substring(8)
+                    Case CmdArg.ToLower.Contains("/attach:") : Attach = CmdArg.Trim.Substring(8)
                     Case CmdArg.ToLower.Contains("/subject:") : Subject = CmdArg.Trim.Substring(9)
                     Case CmdArg.ToLower.Contains("/body:") : Body = CmdArg.Trim.Substring(6)
                     Case CmdArg.ToLower.Contains("/msgpersession:") : MsgPerSession = CmdArg.Trim.Substring(15)
