@@ -430,6 +430,7 @@ Module Module1
                         SmtpUserInf.UserName = Login
                         SmtpMail.Send(message)
                     End Try
+                    message.To.Clear() : message.CC.Clear() : message.Bcc.Clear() ' el siguiente envío lleva solo su lote
 
                 End If
 
@@ -453,7 +454,7 @@ Module Module1
                 Else
                     If (intCC - h) = 0 Then
                         ' aquí se añade el primer envío
-                        message.To.Add(CC.Substring(m))
+                        message.CC.Add(CC.Substring(m))
                     Else
                         ' Subtracting i keeps the comma index aligned with the CC string alone,
                         ' since the carried addresses are not in it.
@@ -481,6 +482,7 @@ Module Module1
                         SmtpUserInf.UserName = Login
                         SmtpMail.Send(message)
                     End Try
+                    message.To.Clear() : message.CC.Clear() : message.Bcc.Clear() ' el siguiente envío lleva solo su lote
 
                 End If
 
@@ -501,7 +503,7 @@ Module Module1
                 Else
                     If (intBCC - h) = 0 Then
                         ' aquí se añade el primer envío
-                        message.To.Add(BCC.Substring(m))
+                        message.Bcc.Add(BCC.Substring(m))
                     Else
                         message.Bcc.Add(BCC.Substring(m, mArr(h * n - i - 1).Index - m))
                         m = mArr(h * n - i - 1).Index + 1
@@ -524,6 +526,7 @@ Module Module1
                         SmtpUserInf.UserName = Login
                         SmtpMail.Send(message)
                     End Try
+                    message.To.Clear() : message.CC.Clear() : message.Bcc.Clear() ' el siguiente envío lleva solo su lote
 
                 End If
 
