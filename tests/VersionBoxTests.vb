@@ -12,14 +12,15 @@ Public Class VersionBoxTests
         start.EnvironmentVariables("LD_PRELOAD") = Path.GetFullPath(Path.Combine(here, "../../../../stubs/libuser32.so"))
         Using program = Process.Start(start)
             Try
-                Dim box = ""
-                For tries = 1 To 100
-                    box = Xdotool("search --name S9mailer")
-                    If box <> "" Then Exit For
-                    Threading.Thread.Sleep(200)
+                ' Return is pressed on the box until the program ends: the box may not take keys yet.
+                Dim shown = False
+                For tries = 1 To 60
+                    Dim box = Xdotool("search --name S9mailer").Split(ControlChars.Lf)(0)
+                    If box <> "" Then shown = True : Xdotool("windowfocus " & box & " key Return")
+                    If program.WaitForExit(300) Then Exit For
                 Next
-                Xdotool("windowfocus " & box.Split(ControlChars.Lf)(0) & " key Return")
-                Assert.True(program.WaitForExit(10000))
+                Assert.True(shown)
+                Assert.True(program.HasExited)
                 Assert.Equal(0, program.ExitCode)
             Finally
                 If Not program.HasExited Then program.Kill()
