@@ -186,13 +186,14 @@ Module Module1
 
         If Recipient.ToLower.Contains(".txt") Then Recipient = File.ReadAllText(Recipient)
         ' Any value containing ".txt", in any case, is read as a list file and replaced by its
-        ' full text, before any send.
+        ' full text, before any send; the attachments and the body only when that file exists, as
+        ' they may just name a .txt file among others or in the text.
         If CC.ToLower.Contains(".txt") Then CC = File.ReadAllText(CC)
         If BCC.ToLower.Contains(".txt") Then BCC = File.ReadAllText(BCC)
-        If Attach.ToLower.Contains(".txt") Then Attach = File.ReadAllText(Attach) ' los archivos se separan por coma
-        If Body.ToLower.Contains(".txt") Then Body = File.ReadAllText(Body)
+        If Attach.ToLower.Contains(".txt") AndAlso File.Exists(Attach) Then Attach = File.ReadAllText(Attach) ' los archivos se separan por coma
+        If Body.ToLower.Contains(".txt") AndAlso File.Exists(Body) Then Body = File.ReadAllText(Body)
 
-        ' IsNumeric here is the module's own regex test, true when any digit appears. The length
+        ' IsNumeric here is the module's own regex test, true for a whole number above zero. The length
         ' limit keeps the value to three characters, so no more than 999 per session; otherwise 80
         ' is used.
         If MsgPerSession = "" Or Not IsNumeric(MsgPerSession) Or MsgPerSession.Length > 3 Then MsgPerSession = "80"
@@ -344,7 +345,7 @@ Module Module1
 
             SmtpMail.EnableSsl = (IIf(SSL = "si", True, False))
 
-            ' Without a digit, the Port property is left at the SmtpClient default.
+            ' Unless it is a whole number above zero, the Port property is left at the SmtpClient default.
             If Not IsNumeric(Port) Then
                 Port = "25"
             Else
@@ -430,7 +431,7 @@ Module Module1
                         SmtpUserInf.UserName = Login
                         SmtpMail.Send(message)
                     End Try
-                    message.To.Clear() : message.CC.Clear() : message.Bcc.Clear() ' el siguiente envío lleva solo su lote
+                    message.To.Clear() : message.CC.Clear() : message.Bcc.Clear() : message.AlternateViews.Clear() ' el siguiente envío lleva solo su lote
 
                 End If
 
@@ -482,7 +483,7 @@ Module Module1
                         SmtpUserInf.UserName = Login
                         SmtpMail.Send(message)
                     End Try
-                    message.To.Clear() : message.CC.Clear() : message.Bcc.Clear() ' el siguiente envío lleva solo su lote
+                    message.To.Clear() : message.CC.Clear() : message.Bcc.Clear() : message.AlternateViews.Clear() ' el siguiente envío lleva solo su lote
 
                 End If
 
@@ -526,7 +527,7 @@ Module Module1
                         SmtpUserInf.UserName = Login
                         SmtpMail.Send(message)
                     End Try
-                    message.To.Clear() : message.CC.Clear() : message.Bcc.Clear() ' el siguiente envío lleva solo su lote
+                    message.To.Clear() : message.CC.Clear() : message.Bcc.Clear() : message.AlternateViews.Clear() ' el siguiente envío lleva solo su lote
 
                 End If
 
@@ -564,11 +565,11 @@ Module Module1
     End Function
 
     ''' <summary>
-    ''' Shadows the Visual Basic IsNumeric inside this module. True when the text holds at least one
-    ''' digit anywhere, so "8" and "x8" both pass while "" and "abc" do not.
+    ''' Shadows the Visual Basic IsNumeric inside this module. True when the text is a whole number
+    ''' above zero, so "8" passes while "", "0", "x8" and "8x" do not.
     ''' </summary>
     Private Function IsNumeric(ByVal str As String)
-        Dim x As New Regex("\d+")
+        Dim x As New Regex("^0*[1-9]\d*$")
         Return x.Match(str).Success
     End Function
 

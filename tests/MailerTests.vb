@@ -92,6 +92,10 @@ Public Class MailerTests
             For Each message In mails
                 Assert.Equal({"Informe.PDF", "Datos.csv"}, message.Attachments.Select(Function(a) a.ContentDisposition.FileName))
             Next
+            ' A body or an attachment list that only names a .txt file is taken as it is.
+            Assert.Equal("El mensaje se envió correctamente", Send(mailbox.Port, "/TO:f@x.com", "/SUBJECT:s", "/BODY:Vea notas.txt", "/ATTACH:" & datos & "," & Saved("notas.txt", "n")))
+            Assert.Contains("Vea notas.txt", mailbox.Messages.Last.HtmlBody)
+            Assert.Equal({"Datos.csv", "notas.txt"}, mailbox.Messages.Last.Attachments.Select(Function(a) a.ContentDisposition.FileName))
         End Using
     End Sub
 
@@ -134,6 +138,8 @@ Public Class MailerTests
                           "c2@x.com, b1@x.com |  | c2@x.com",
                           "b2@x.com, b3@x.com |  | "},
                          mailbox.Messages.Select(Function(m) m.Headers("X-RcptTo") & " | " & m.To.ToString & " | " & m.Cc.ToString))
+            ' Every part of every send holds the body, with no part left over from an earlier send.
+            Assert.All(mailbox.Messages.SelectMany(Function(m) m.BodyParts.OfType(Of MimeKit.TextPart)), Sub(p) Assert.Equal("b", p.Text.Trim))
         End Using
     End Sub
 End Class
