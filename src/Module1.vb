@@ -264,10 +264,10 @@ Module Module1
         Dim SmtpMail As SmtpClient ' cliente para enviar el mensaje
         Dim SmtpUserInf As NetworkCredential ' objeto para efectuar la autenticacion
         Dim SmtpUserName As String ' almacena un user name corto
-        Dim aryMsg() As String ' almacena los divisiones de msg para ser enviado por sesion
+        Dim aryAttach() As String ' almacena las rutas de los adjuntos
         Dim i, h, m, n As Integer ' i = resto de destinatarios por enviar, h = mensajes por session, m = posicion en la lista, n = contador de sesiones
         Dim intTo, intCC, intBCC As Integer ' numero de destinatarios, copias y copias ocultas
-        Dim mArr, nArr, oArr As MatchCollection ' contienen el indice del siguiente correo para ser enviado al cliente por session
+        Dim BCCCommas, CCCommas, ToCommas As MatchCollection ' las comas de las listas CCO, CC y Para: el indice del siguiente correo para ser enviado al cliente por session
         Dim altView As AlternateView ' contiene el cuerpo del mensaje en modo HTML 
 
         Try
@@ -301,21 +301,21 @@ Module Module1
 
             If Attach <> "" Then
 
-                ReDim aryMsg(0 To 0) ' damos tamaño a nuestro arreglo. Inicialmente se asume que hay un solo adjunto
-                aryMsg(0) = Attach ' insertamos el primer adjunto en el primer elemento del arreglo
+                ReDim aryAttach(0 To 0) ' damos tamaño a nuestro arreglo. Inicialmente se asume que hay un solo adjunto
+                aryAttach(0) = Attach ' insertamos el primer adjunto en el primer elemento del arreglo
 
                 ' dividimos los attachments
                 Select Case True
                     ' Only the first separator found is used, in the order comma, semicolon, line
                     ' break, so a list mixing them is split on one kind only. Blank pieces are
                     ' skipped below.
-                    Case Attach.Contains(",") : aryMsg = Split(Attach, ",") ' jointando por coma
-                    Case Attach.Contains(";") : aryMsg = Split(Attach, ";") ' joint por punto y coma
-                    Case Attach.Contains(ControlChars.CrLf) : aryMsg = Split(Attach, ControlChars.CrLf) ' joint por CrLf 
+                    Case Attach.Contains(",") : aryAttach = Split(Attach, ",") ' jointando por coma
+                    Case Attach.Contains(";") : aryAttach = Split(Attach, ";") ' joint por punto y coma
+                    Case Attach.Contains(ControlChars.CrLf) : aryAttach = Split(Attach, ControlChars.CrLf) ' joint por CrLf 
                 End Select
 
                 ' por cada attach
-                For Each Attach In aryMsg
+                For Each Attach In aryAttach
                     ' si no es vacio
                     If Attach.Trim <> "" Then
                         ' lo añadimos al mensaje
@@ -365,21 +365,21 @@ Module Module1
             If Recipient <> "" Then
                 Recipient = Recipient.Replace(";", ",") ' unificamos todos los posibles separadores por coma
                 Recipient = Recipient.Replace(ControlChars.CrLf, ",") ' hacemos lo mismo por si las moscas
-                oArr = Regex.Matches(Recipient, Regex.Escape(",")) ' obtenemos las coincidencias: matches
-                intTo = oArr.Count + 1 ' obtenemos el total de valores encontrados para el array (es un array)
+                ToCommas = Regex.Matches(Recipient, Regex.Escape(",")) ' obtenemos las coincidencias: matches
+                intTo = ToCommas.Count + 1 ' obtenemos el total de valores encontrados para el array (es un array)
             End If
 
             If CC <> "" Then
                 CC = CC.Replace(";", ",")
                 CC = CC.Replace(ControlChars.CrLf, ",")
-                nArr = Regex.Matches(CC, Regex.Escape(","))
-                intCC = nArr.Count + 1
+                CCCommas = Regex.Matches(CC, Regex.Escape(","))
+                intCC = CCCommas.Count + 1
             End If
             If BCC <> "" Then
                 BCC = BCC.Replace(";", ",")
                 BCC = BCC.Replace(ControlChars.CrLf, ",")
-                mArr = Regex.Matches(BCC, Regex.Escape(","))
-                intBCC = mArr.Count + 1
+                BCCCommas = Regex.Matches(BCC, Regex.Escape(","))
+                intBCC = BCCCommas.Count + 1
             End If
 
             ' inicializamos las variables para el brinco
@@ -410,8 +410,8 @@ Module Module1
                         ' The h*n-th comma ends the n-th batch, counted from the start of the
                         ' string. With h = 80, the first pass cuts at comma index 79 and the
                         ' second at 159; m then moves just past that comma.
-                        message.To.Add(Recipient.Substring(m, oArr(h * n - 1).Index - m))
-                        m = oArr(h * n - 1).Index + 1
+                        message.To.Add(Recipient.Substring(m, ToCommas(h * n - 1).Index - m))
+                        m = ToCommas(h * n - 1).Index + 1
                     End If
                     intTo = intTo - h
                     n += 1 ' siguiente sesion, mas uno porque va adelantado en la ejecución
@@ -443,7 +443,7 @@ Module Module1
             If intCC > 0 Then ' si el resto estuvo corrido se suma el valor
                 ' Addresses carried over from the To list (i) are counted in, so the first CC
                 ' batch only takes h - i entries. With h = 80, i = 40 and 60 CC addresses, intCC
-                ' becomes 100 and the first cut is at nArr(39), after the 40th CC address.
+                ' becomes 100 and the first cut is at CCCommas(39), after the 40th CC address.
                 intCC = intCC + i
             End If
             While intCC > 0
@@ -459,8 +459,8 @@ Module Module1
                     Else
                         ' Subtracting i keeps the comma index aligned with the CC string alone,
                         ' since the carried addresses are not in it.
-                        message.CC.Add(CC.Substring(m, nArr(h * n - i - 1).Index - m))
-                        m = nArr(h * n - i - 1).Index + 1
+                        message.CC.Add(CC.Substring(m, CCCommas(h * n - i - 1).Index - m))
+                        m = CCCommas(h * n - i - 1).Index + 1
                     End If
 
                     intCC = intCC - h ' aquí se le quita el tamaño ya copiado
@@ -506,8 +506,8 @@ Module Module1
                         ' aquí se añade el primer envío
                         message.Bcc.Add(BCC.Substring(m))
                     Else
-                        message.Bcc.Add(BCC.Substring(m, mArr(h * n - i - 1).Index - m))
-                        m = mArr(h * n - i - 1).Index + 1
+                        message.Bcc.Add(BCC.Substring(m, BCCCommas(h * n - i - 1).Index - m))
+                        m = BCCCommas(h * n - i - 1).Index + 1
                     End If
                     intBCC = intBCC - h ' aquí se le quita el tamaño ya copiado
                     n += 1 ' siguiente sesion, mas uno porque va adelantado en la ejecución
