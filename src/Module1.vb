@@ -343,7 +343,7 @@ Module Module1
             ' Atributos finales para el envio del correo
             ' ---
 
-            SmtpMail.EnableSsl = (IIf(SSL = "si", True, False))
+            SmtpMail.EnableSsl = (SSL = "si")
 
             ' Unless it is a whole number above zero, the Port property is left at the SmtpClient default.
             If Not IsNumeric(Port) Then
