@@ -569,8 +569,7 @@ Module Module1
     ''' above zero, so "8" passes while "", "0", "x8" and "8x" do not.
     ''' </summary>
     Private Function IsNumeric(ByVal str As String)
-        Dim x As New Regex("^0*[1-9]\d*$")
-        Return x.Match(str).Success
+        Return Regex.IsMatch(str, "^0*[1-9]\d*$")
     End Function
 
    
